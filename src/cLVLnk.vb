@@ -681,7 +681,7 @@ Public Class cLvLnk
     ''' <remarks></remarks>
     Public Function CrearDirectorio(ByVal Nombre As String, ByRef MensajeError As String) As String
         Try
-            auxlog("ExisteXNombre")
+            auxlog("CrearDirectorio")
             If Not pAutenticar(MensajeError) Then Return ""
 
             Dim DocMan As LvLnkDocumentManagement.DocumentManagement = pGetDocumentManagement()
@@ -700,8 +700,8 @@ Public Class cLvLnk
             auxlog("CreateFolder OK NodoId=" + Nod.ID.ToString)
             Return Nod.ID.ToString
         Catch Ex As Exception
-            auxlog("cLvLnk.DirectorioXId Exception:" + Ex.Message)
-            MensajeError = "cLvLnk.DirectorioXId Exception:" + Ex.Message
+            auxlog("cLvLnk.CrearDirectorio Exception:" + Ex.Message)
+            MensajeError = "cLvLnk.CrearDirectorio Exception:" + Ex.Message
             Return ""
         End Try
     End Function
