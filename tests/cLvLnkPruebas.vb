@@ -23,6 +23,7 @@ Public Class cLvLnkPruebas
     Private ReadOnly Lnk As New cLvLnkConToken
     Private ReadOnly Carpeta As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N"))
     Private MensajeError As String = ""
+    Private ReadOnly Bytes As Byte() = {1, 2, 3, 0, 255}
 
     Public Sub New()
         Dim Libre As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
@@ -48,8 +49,6 @@ Public Class cLvLnkPruebas
         Assert.True(Lnk.SubirFichero(Contenido, Directorio, Nombre, "comentario", MensajeError, Now, Now), MensajeError)
         Return Lnk.NodoID
     End Function
-
-    Private ReadOnly Bytes As Byte() = {1, 2, 3, 0, 255}
 
     <Fact>
     Public Sub EsValido_ExigeLasUrlYElUsuarioPeroNoElPassword()
