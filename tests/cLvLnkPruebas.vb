@@ -45,8 +45,8 @@ Public Class cLvLnkPruebas
         IO.Directory.Delete(Carpeta, True)
     End Sub
 
-    Private Function Subir(ByVal Nombre As String, ByVal Contenido As Byte(), Optional ByVal Directorio As String = "") As String
-        Assert.True(Lnk.SubirFichero(Contenido, Directorio, Nombre, "comentario", MensajeError, Now, Now), MensajeError)
+    Private Function Subir(ByVal Nombre As String, Optional ByVal Directorio As String = "") As String
+        Assert.True(Lnk.SubirFichero(Bytes, Directorio, Nombre, "comentario", MensajeError, Now, Now), MensajeError)
         Return Lnk.NodoID
     End Function
 
@@ -67,19 +67,19 @@ Public Class cLvLnkPruebas
         Assert.True(Lnk.SubirFichero(Ruta, "", "de ruta", "", MensajeError, Now, Now), MensajeError)
         Dim DeRuta As String = Lnk.NodoID
         Assert.NotEqual("", DeRuta)
-        Assert.NotEqual(DeRuta, Subir("de bytes", Bytes))
+        Assert.NotEqual(DeRuta, Subir("de bytes"))
     End Sub
 
     <Fact>
     Public Sub BajarFicheroXId_EscribeLosBytesSubidos()
         Dim Ruta As String = IO.Path.Combine(Carpeta, "bajado")
-        Assert.True(Lnk.BajarFicheroXId(Ruta, Subir("doc", Bytes), MensajeError), MensajeError)
+        Assert.True(Lnk.BajarFicheroXId(Ruta, Subir("doc"), MensajeError), MensajeError)
         Assert.Equal(Bytes, IO.File.ReadAllBytes(Ruta))
     End Sub
 
     <Fact>
     Public Sub BajarFicheroXNombre_EscribeLosBytesSubidos()
-        Subir("doc", Bytes)
+        Subir("doc")
         Dim Ruta As String = IO.Path.Combine(Carpeta, "bajado")
         Assert.True(Lnk.BajarFicheroXNombre(Ruta, Lnk.LvlnkDirectorio, "doc", MensajeError), MensajeError)
         Assert.Equal(Bytes, IO.File.ReadAllBytes(Ruta))
@@ -87,51 +87,51 @@ Public Class cLvLnkPruebas
 
     <Fact>
     Public Sub ExisteXId_EncuentraElDocumentoSubido()
-        Assert.True(Lnk.ExisteXId(Subir("doc", Bytes), MensajeError), MensajeError)
+        Assert.True(Lnk.ExisteXId(Subir("doc"), MensajeError), MensajeError)
     End Sub
 
     <Fact>
     Public Sub ExisteXNombre_SoloParaElNombreSubido()
-        Subir("doc", Bytes)
+        Subir("doc")
         Assert.True(Lnk.ExisteXNombre("doc", Lnk.LvlnkDirectorio, MensajeError), MensajeError)
         Assert.False(Lnk.ExisteXNombre("otro", Lnk.LvlnkDirectorio, MensajeError))
     End Sub
 
     <Fact>
     Public Sub IdNodoXNombre_DevuelveElIdDelDocumento()
-        Dim Id As String = Subir("doc", Bytes)
+        Dim Id As String = Subir("doc")
         Assert.Equal(Id, Lnk.IdNodoXNombre("doc", Lnk.LvlnkDirectorio, MensajeError))
     End Sub
 
     <Fact>
     Public Sub DirectorioXIdDocumento_DevuelveLaCarpeta()
-        Assert.Equal(Lnk.LvlnkDirectorio, Lnk.DirectorioXIdDocumento(Subir("doc", Bytes), MensajeError))
+        Assert.Equal(Lnk.LvlnkDirectorio, Lnk.DirectorioXIdDocumento(Subir("doc"), MensajeError))
     End Sub
 
     <Fact>
     Public Sub CrearDirectorio_CreaUnaCarpetaQueAdmiteDocumentos()
         Dim Nueva As String = Lnk.CrearDirectorio("nueva", MensajeError)
         Assert.NotEqual("", Nueva)
-        Assert.Equal(Nueva, Lnk.DirectorioXIdDocumento(Subir("doc", Bytes, Nueva), MensajeError))
+        Assert.Equal(Nueva, Lnk.DirectorioXIdDocumento(Subir("doc", Nueva), MensajeError))
     End Sub
 
     <Fact>
     Public Sub BorrarXNombre_QuitaElDocumento()
-        Subir("doc", Bytes)
+        Subir("doc")
         Assert.True(Lnk.BorrarXNombre("doc", Lnk.LvlnkDirectorio, MensajeError), MensajeError)
         Assert.False(Lnk.ExisteXNombre("doc", Lnk.LvlnkDirectorio, MensajeError))
     End Sub
 
     <Fact>
     Public Sub BorrarXId_QuitaElDocumento()
-        Dim Id As String = Subir("doc", Bytes)
+        Dim Id As String = Subir("doc")
         Assert.True(Lnk.BorrarXId(Id, MensajeError), MensajeError)
         Assert.False(Lnk.ExisteXId(Id, MensajeError))
     End Sub
 
     <Fact>
     Public Sub Traza_RecogeLasLlamadasSinPasswordNiToken()
-        Lnk.ExisteXId(Subir("doc", Bytes), MensajeError)
+        Lnk.ExisteXId(Subir("doc"), MensajeError)
         Assert.Contains("UploadContent OK. NodoId=" + Lnk.NodoID, Lnk.Traza)
         Assert.Contains("GetNode(" + Lnk.NodoID + ")", Lnk.Traza)
         Assert.DoesNotContain("secreto", Lnk.Traza)
@@ -163,8 +163,8 @@ Public Class cLvLnkPruebas
 
     <Fact>
     Public Sub DirectorioVacioONoNumerico_UsaLvlnkDirectorio()
-        Subir("vacio", Bytes, "")
-        Subir("texto", Bytes, "carpeta")
+        Subir("vacio", "")
+        Subir("texto", "carpeta")
         Assert.True(Lnk.ExisteXNombre("vacio", Lnk.LvlnkDirectorio, MensajeError))
         Assert.True(Lnk.ExisteXNombre("texto", "x", MensajeError))
     End Sub
@@ -173,13 +173,13 @@ Public Class cLvLnkPruebas
     Public Sub Bajar_SobreUnFicheroMasLargoDejaSoloLosBytesNuevos()
         Dim Ruta As String = IO.Path.Combine(Carpeta, "bajado")
         IO.File.WriteAllBytes(Ruta, New Byte(99) {})
-        Assert.True(Lnk.BajarFicheroXId(Ruta, Subir("doc", Bytes), MensajeError), MensajeError)
+        Assert.True(Lnk.BajarFicheroXId(Ruta, Subir("doc"), MensajeError), MensajeError)
         Assert.Equal(Bytes, IO.File.ReadAllBytes(Ruta))
     End Sub
 
     <Fact>
     Public Sub TrasAutenticarse_ReutilizaElToken()
-        Dim Id As String = Subir("doc", Bytes)
+        Dim Id As String = Subir("doc")
         Lnk.ExisteXId(Id, MensajeError)
         Assert.Contains("Autenticar-->(Ya Autenticado. token=***)", Lnk.Traza)
     End Sub

@@ -84,15 +84,15 @@ Public Class ServidorLvLnk
         Dim Param = Function(Nombre As String) Peticion.Element(Ns + Nombre)
         Dim Cabecera = Function(Nombre As String) Sobre.Element(Soap + "Header")?.Descendants(Ns + Nombre).FirstOrDefault
         Dim Datos = Function(X As Nodo) If(X Is Nothing, Nothing, {New XElement(Ns + "ID", X.ID), New XElement(Ns + "ParentID", X.ParentID)})
-        Dim Servicio As String = Ruta.Substring(Ruta.LastIndexOf("/services/") + 1)
+        Dim Llamada As String = Ruta.Substring(Ruta.LastIndexOf("/services/") + 1) + "." + Metodo
 
-        If Servicio + "." + Metodo <> "services/Authentication.AuthenticateUser" AndAlso Not Tokens.Contains(CStr(Cabecera("AuthenticationToken"))) Then
+        If Llamada <> "services/Authentication.AuthenticateUser" AndAlso Not Tokens.Contains(CStr(Cabecera("AuthenticationToken"))) Then
             Throw New Exception("Token no valido")
         End If
 
         Dim Resultado As Object = Nothing
         Dim N As Nodo = Nothing
-        Select Case Servicio + "." + Metodo
+        Select Case Llamada
             Case "services/Authentication.AuthenticateUser"
                 If CStr(Param("userName")) <> Usuario OrElse CStr(Param("userPassword")) <> Password Then Throw New Exception("Usuario o password incorrectos")
                 Resultado = Guid.NewGuid.ToString("N")
@@ -124,7 +124,7 @@ Public Class ServidorLvLnk
                 If Not Nodos.TryGetValue(CLng(Param("ID")), N) OrElse N.EsCarpeta OrElse CLng(Param("versionNum")) <> 1 Then Throw New Exception("La version no existe")
                 Resultado = New XElement(Ns + "Contents", Convert.ToBase64String(N.Contenido))
             Case Else
-                Throw New Exception("Metodo desconocido: " + Servicio + "." + Metodo)
+                Throw New Exception("Metodo desconocido: " + Llamada)
         End Select
 
         Return New XElement(Ns + (Metodo + "Response"), If(Resultado Is Nothing, Nothing, New XElement(Ns + (Metodo + "Result"), Resultado)))
