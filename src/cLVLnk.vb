@@ -217,17 +217,18 @@ Public Class cLvLnk
             auxlog("SubirFichero X ruta :" + Ruta)
 
             Dim F As New IO.FileInfo(Ruta)
-            Dim oFs As New System.IO.FileStream(F.FullName, IO.FileMode.Open, IO.FileAccess.Read)
-            ' VB bounds are inclusive, so a 10-byte file gives Buffer(9) with indices 0 to 9, and
-            ' an empty file gives Buffer(-1), an empty array. CInt throws for files over
-            ' Integer.MaxValue bytes, which the Catch turns into False.
-            Dim Buffer(CInt(oFs.Length) - 1) As Byte
-            oFs.Read(Buffer, 0, CInt(oFs.Length))
-            oFs.Close()
+            Using oFs As New System.IO.FileStream(F.FullName, IO.FileMode.Open, IO.FileAccess.Read)
+                ' VB bounds are inclusive, so a 10-byte file gives Buffer(9) with indices 0 to 9, and
+                ' an empty file gives Buffer(-1), an empty array. CInt throws for files over
+                ' Integer.MaxValue bytes, which the Catch turns into False.
+                Dim Buffer(CInt(oFs.Length) - 1) As Byte
+                oFs.Read(Buffer, 0, CInt(oFs.Length))
+                oFs.Close()
 
-            ' Authentication and folder resolution happen in the byte overload, so this overload
-            ' only turns the path into bytes.
-            Return SubirFichero(Buffer, Directorio, Nombre, Comentario, MensajeError, CreatedDate, ModifiedDate)
+                ' Authentication and folder resolution happen in the byte overload, so this overload
+                ' only turns the path into bytes.
+                Return SubirFichero(Buffer, Directorio, Nombre, Comentario, MensajeError, CreatedDate, ModifiedDate)
+            End Using
 
         Catch Ex As Exception
             auxlog("cLvLnk.SubirFichero Exception:" + Ex.Message)
@@ -499,8 +500,11 @@ Public Class cLvLnk
         Dim Fs As System.IO.FileStream
         auxlog("OpenWrite(" + Ruta + ")")
         Fs = System.IO.File.OpenWrite(Ruta)
-        Fs.Write(Buffer, 0, Buffer.Length)
-        Fs.Close()
+        Try
+            Fs.Write(Buffer, 0, Buffer.Length)
+        Finally
+            Fs.Close()
+        End Try
         auxlog("OpenWrite OK.")
 
         Return True

@@ -68,6 +68,12 @@ Public Class cLvLnkPruebas
         Dim DeRuta As String = Lnk.NodoID
         Assert.NotEqual("", DeRuta)
         Assert.NotEqual(DeRuta, Subir("de bytes"))
+        ' Un fichero de más de 2 GB (disperso) no se sube, y queda libre
+        Using Grande As New IO.FileStream(Ruta, IO.FileMode.Create)
+            Grande.SetLength(Integer.MaxValue + 1L)
+        End Using
+        Assert.False(Lnk.SubirFichero(Ruta, "", "grande", "", MensajeError, Now, Now))
+        IO.File.Open(Ruta, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
     End Sub
 
     <Fact>
