@@ -371,7 +371,7 @@ Public Class cLvLnk
             Dim Nod As LvLnkDocumentManagement.Node = DocMan.GetNode(IdLvlnk)
             If Nod Is Nothing Then
                 auxlog("No Existe el nodo =" & IdLvlnk)
-                MensajeError = "¬El Nodo no existe (" & IdLvlnk & ")"
+                MensajeError = ErrorNodoNoExiste + " (" & IdLvlnk & ")"
                 Return False
             End If
             auxlog("GetNode OK")
@@ -418,7 +418,7 @@ Public Class cLvLnk
             Dim Nod As LvLnkDocumentManagement.Node = DocMan.GetNodeByName(NodoBaseId, Nombre)
             If Nod Is Nothing Then
                 auxlog("No Existe el nodo")
-                MensajeError = "¬El Nodo no existe (" + Nombre + ")"
+                MensajeError = ErrorNodoNoExiste + " (" + Nombre + ")"
                 Return False
             End If
             auxlog("GetNodeByName OK. NodoId=" & Nod.ID)
@@ -488,7 +488,7 @@ Public Class cLvLnk
         ' 0-byte file.
         Dim Buffer() As Byte = attch.Contents
         If Buffer Is Nothing Then
-            MensajeError = "¬El fichero es no existe o es un fichero nulo (" & N.ID & ")"
+            MensajeError = ErrorFicheroNull + " (" & N.ID & ")"
             auxlog(MensajeError)
             Return False
         End If
@@ -544,7 +544,7 @@ Public Class cLvLnk
             Dim Nod As LvLnkDocumentManagement.Node = DocMan.GetNodeByName(NodoBaseId, Nombre)
             ' This not-found path sets MensajeError but adds nothing to the trace.
             If Nod Is Nothing Then
-                MensajeError = "¬El Nodo no existe (" + Nombre + ")"
+                MensajeError = ErrorNodoNoExiste + " (" + Nombre + ")"
                 Return False
             End If
             auxlog("GetNodeByName OK")
